@@ -1058,7 +1058,7 @@ L_badDecodedLicense:
                 ' The ReflectedType here is the calling namespace
                 '   the next line is a hack to tell if it is part of
                 '   the SELLATEC namespace
-                If Left(sf.GetMethod.ReflectedType.Namespace, 4) = "SELLATEC." Then
+                If Left(sf.GetMethod.ReflectedType.Namespace, 9) = "SELLATEC." Then
                     ' If this assembly is different than the calling namespace assembly
                     call_path = sf.GetMethod.ReflectedType.Assembly.Location
                     Exit For
