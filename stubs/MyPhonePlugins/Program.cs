@@ -29,7 +29,7 @@ namespace MyPhonePlugins
         }
 
         /// <summary>Reads one event line; null when it cannot be read.</summary>
-        public static CallStatus ParseEvent(string line)
+        private static CallStatus ParseEvent(string line)
         {
             string[] parts = line.Trim().Split(new[] { ' ' }, 4, StringSplitOptions.RemoveEmptyEntries);
             CallState state;
