@@ -139,7 +139,7 @@ namespace SELLATEC.ThreeCX.CommandLineAPIPlugin
                 {
                     // The path is checked for existence only once, at load. If the file is removed
                     // later, Process.Start throws and the failure is logged below.
-                    System.Diagnostics.Process.Start(instance.callNotifierPath, invokeArguments);
+                    System.Diagnostics.Process.Start(instance.callNotifierPath, invokeArguments)?.Dispose();
                 }
                 catch (Exception exception)
                 {

@@ -20,12 +20,16 @@ Public Module modFile
     Dim outText As String
     outText = ""
     Dim F As New FileSystemObject
-    ' A missing file yields an empty string rather than an error.
+    ' A missing or empty file yields an empty string rather than an error. A file that starts with
+    ' a Unicode byte-order mark is read as Unicode.
     If F.FileExists(FullPath) Then
       Dim Stream As TextStream
-      Stream = F.OpenTextFile(FullPath, IOMode.ForReading)
-      outText = Stream.ReadAll()
-      Stream.Close()
+      Stream = F.OpenTextFile(FullPath, IOMode.ForReading, False, TristateUseDefault)
+      Try
+        If Not Stream.AtEndOfStream Then outText = Stream.ReadAll()
+      Finally
+        Stream.Close()
+      End Try
     End If
 
     F = Nothing
@@ -50,9 +54,9 @@ Public Module modFile
     End If
 
     Dim Stream As TextStream
-    ' ForWriting replaces any existing content. True creates a missing file. With no format
-    ' passed, text is written as ASCII.
-    Stream = F.OpenTextFile(FullPath, IOMode.ForWriting, True)
+    ' ForWriting replaces any existing content. True creates a missing file. Text is written as
+    ' ASCII, or as Unicode when it holds any other character, which ASCII cannot hold.
+    Stream = F.OpenTextFile(FullPath, IOMode.ForWriting, True, If(FileContent Like "*[!" & ChrW(0) & "-" & ChrW(127) & "]*", TristateTrue, TristateFalse))
     'returns file reference (TextStream object), if needed later
     Stream.Write(FileContent)
     Stream.Close()
@@ -78,8 +82,11 @@ Public Module modFile
     Dim Stream As TextStream
     Stream = F.OpenTextFile(FileName, IOMode.ForAppending, True)
     'returns file reference (TextStream object), if needed later
-    Stream.Write(FileContent)
-    Stream.Close()
+    Try
+      Stream.Write(FileContent)
+    Finally
+      Stream.Close()
+    End Try
     F = Nothing
   End Sub
 

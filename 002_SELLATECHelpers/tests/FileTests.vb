@@ -25,12 +25,16 @@ Public Class FileTests
     Assert.True(FileExists(Path))
     Assert.True(FolderExists(Folder))
     Assert.Equal("line 1" & vbCrLf & "line 2", ReadStringFromFile(Path))
+    SaveStringToFile(Path, "Zoë")
+    Assert.Equal("Zoë", ReadStringFromFile(Path))
   End Sub
 
   <Fact>
-  Public Sub MissingFileIsReadAsEmptyString()
+  Public Sub MissingOrEmptyFileIsReadAsEmptyString()
     Assert.False(FileExists(InFolder("missing.txt")))
     Assert.Equal("", ReadStringFromFile(InFolder("missing.txt")))
+    SaveStringToFile(InFolder("empty.txt"), "")
+    Assert.Equal("", ReadStringFromFile(InFolder("empty.txt")))
   End Sub
 
   <Fact>

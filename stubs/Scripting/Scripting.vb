@@ -14,6 +14,8 @@ Public Enum FileAttribute
 End Enum
 
 Public Enum Tristate
+  TristateUseDefault = -2
+  TristateTrue = -1
   TristateFalse = 0
 End Enum
 
@@ -26,13 +28,14 @@ Public Class FileSystemObject
     Return IO.Directory.Exists(FolderSpec)
   End Function
 
-  ''' <summary>Opens a text file; Create makes a missing file when writing or appending. TristateFalse writes the system's ANSI text.</summary>
+  ''' <summary>Opens a text file; Create makes a missing file when writing or appending. TristateTrue writes Unicode (UTF-16), TristateFalse ASCII, whose Write refuses any other character. TristateUseDefault reads a file with a Unicode byte-order mark as Unicode, any other as the system's ANSI text.</summary>
   Public Function OpenTextFile(FileName As String, Optional IOMode As IOMode = IOMode.ForReading, Optional Create As Boolean = False, Optional Format As Tristate = Tristate.TristateFalse) As TextStream
     If Not IO.File.Exists(FileName) AndAlso (IOMode = IOMode.ForReading OrElse Not Create) Then
       Throw New IO.FileNotFoundException("File not found", FileName)
     End If
-    If IOMode = IOMode.ForReading Then Return New TextStream(New IO.StreamReader(FileName, Text.Encoding.Default))
-    Return New TextStream(New IO.StreamWriter(FileName, IOMode = IOMode.ForAppending, Text.Encoding.Default))
+    If IOMode = IOMode.ForReading Then Return New TextStream(New IO.StreamReader(FileName, Text.Encoding.Default, Format = Tristate.TristateUseDefault))
+    Dim Ascii = Text.Encoding.GetEncoding("us-ascii", Text.EncoderFallback.ExceptionFallback, Text.DecoderFallback.ReplacementFallback)
+    Return New TextStream(New IO.StreamWriter(FileName, IOMode = IOMode.ForAppending, If(Format = Tristate.TristateTrue, Text.Encoding.Unicode, Ascii)))
   End Function
 
   Public Function GetFile(FilePath As String) As File
@@ -68,11 +71,21 @@ Public Class TextStream
     Me.Writer = Writer
   End Sub
 
+  Public ReadOnly Property AtEndOfStream As Boolean
+    Get
+      Return Reader.EndOfStream
+    End Get
+  End Property
+
+  ''' <summary>Reads the rest of the file; at its end, as in an empty file, this raises an error.</summary>
   Public Function ReadAll() As String
+    If Reader.EndOfStream Then Throw New IO.EndOfStreamException("Input past end of file")
     Return Reader.ReadToEnd()
   End Function
 
+  ''' <summary>Raises an error, before anything is written, for a character the file's format cannot hold.</summary>
   Public Sub Write(Text As String)
+    Writer.Encoding.GetByteCount(If(Text, ""))
     Writer.Write(Text)
   End Sub
 
