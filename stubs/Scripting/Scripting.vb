@@ -79,7 +79,7 @@ Public Class TextStream
 
   ''' <summary>Reads the rest of the file; at its end, as in an empty file, this raises an error.</summary>
   Public Function ReadAll() As String
-    If Reader.EndOfStream Then Throw New IO.EndOfStreamException("Input past end of file")
+    If AtEndOfStream Then Throw New IO.EndOfStreamException("Input past end of file")
     Return Reader.ReadToEnd()
   End Function
 
