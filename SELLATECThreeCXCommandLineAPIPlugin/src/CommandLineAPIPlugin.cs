@@ -369,7 +369,7 @@ namespace SELLATEC.ThreeCX.CommandLineAPIPlugin
             /// </summary>
             private static void Log(logLevelEnum logLevel, string text)
             {
-                if ((int)(instance.CommandLineAPILogLevel) >= (int)(logLevel))
+                if (instance.CommandLineAPILogLevel >= logLevel)
                     LogHelper.Log(instance.CommandLineAPILogPath, instance.callNotifierLogName, logLevel.ToString() + ": " + text);
             }
         }
